@@ -1,0 +1,148 @@
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Net.Sockets;
+using System.Net;
+using System;
+
+
+namespace SocketUDP
+{
+    /// <summary>
+    /// UDP byte stream over one remote endpoint; datagram bytes beyond what a read asked for are
+    /// kept in BufferTemp for the next read.
+    /// </summary>
+    public class SocketUDPnocore
+    {
+        private Queue<byte> BufferTemp = new Queue<byte>();
+        private UdpClient _socket;
+        private int _ReadTimeout=1000;
+        private bool _EthernetOpen = false;
+        private IPEndPoint EP;
+        public int ReadTimeout
+        {
+            get { return _ReadTimeout; }
+            set { _ReadTimeout = value; }
+        }
+       
+        /// <summary>
+        /// Connect to the remote endpoint
+        /// </summary>
+        /// <param name="IP"> IP address</param>
+        /// <param name="Port"> Port number </param>
+        public void Connect(IPAddress IP, int Port)
+        {
+            EP = new IPEndPoint(IP, Port);
+            _socket = new UdpClient();
+            // A connected UdpClient receives only datagrams from this endpoint.
+            _socket.Connect(EP);
+            _EthernetOpen = true;
+        }
+        public void Close()
+        {
+
+            _socket.Close();
+            _EthernetOpen = false;
+        }
+       
+        public byte ReadByte()
+        {
+            // The timeout covers the whole call, not the gap between datagrams; the loop polls
+            // without sleeping.
+            Stopwatch timer = Stopwatch.StartNew();
+            byte result;
+            while (true)
+            {
+                if (BufferTemp.Count > 0)
+                {
+                    result = BufferTemp.Dequeue();
+                    break;
+
+                }
+                if (timer.ElapsedMilliseconds > _ReadTimeout)
+                {
+                    throw new TimeoutException("ReadByte in SocketUDP Exception");
+
+                }
+                if (_socket.Available > 0)
+                {
+                    // Receive updates EP with the sender of the datagram.
+                    byte[] buffer = _socket.Receive(ref EP);
+
+                    foreach (byte b in buffer)
+                    {
+                        BufferTemp.Enqueue(b);
+                    }
+
+                }
+            }
+            return result;
+
+        }
+        public void ReadBytes(byte[] Buffer, int Count)
+        {
+            // ReadTimeout bounds the whole read of Count bytes; on timeout the bytes already read
+            // are lost to the caller.
+            Stopwatch timer = Stopwatch.StartNew();
+            int i = 0;
+            while (i < Count)
+            {
+                if (BufferTemp.Count > 0)
+                {
+                    Buffer[i] = BufferTemp.Dequeue();
+                    i++;
+                }
+                if (timer.ElapsedMilliseconds > _ReadTimeout)
+                {
+                    throw new TimeoutException("ReadByte in SocketUDP Exception");
+
+                }
+                if (_socket.Available > 0)
+                {
+                    byte[] buffer = _socket.Receive(ref EP);
+                    foreach (byte b in buffer)
+                    {
+                      // Bytes past Count are queued so the next read receives them first.
+                      if (i< Count) 
+                        {
+                            Buffer[i] = b;
+                            i++;
+                        } else BufferTemp.Enqueue(b);
+                        
+                    }
+
+                }
+            }
+        }
+        public void Send(byte[] Buffer,int Bytes)
+        {
+            _socket.Send(Buffer, Bytes);
+        }
+        public void DiscardInBuffer()
+        {
+            Stopwatch timer = Stopwatch.StartNew();
+            byte[] buffer;
+            // Returns only after ReadTimeout ms pass with no datagram, so it always blocks at
+            // least that long; each datagram restarts the wait.
+            while (true)
+            {
+                if (_socket.Available > 0)
+                {
+                    buffer = _socket.Receive(ref EP);
+                    timer.Restart();
+                }
+                if (timer.ElapsedMilliseconds > _ReadTimeout)
+                {
+                    break;
+
+                }
+            }
+            // Bytes queued from earlier datagrams are dropped as well.
+            BufferTemp.Clear();
+
+        }
+        public bool IsOpen { get { return _EthernetOpen; } }
+
+
+
+    }
+}
