@@ -562,6 +562,10 @@ Public Class VELNOVIOVisual
         ReDim FlashInfo.Cambiato((FlashInfo.Banchi * 16) - 1)
         'Legge primi bytes (nel banco)
         Dim i As Int32
+        ' ReadFlash answers only while Aperta and Chiusa are both True, so both are set for the
+        ' copy below; Aperta then takes the result of the reads.
+        FlashInfo.Aperta = True
+        FlashInfo.Chiusa = True
         For i = 0 To Offset1 - 1
             ' The bytes of the first bank before Indirizzo, and of the last bank after the range,
             ' are copied from flash and XORed with &HB3, so that whole-segment rewrites keep them.
@@ -635,17 +639,18 @@ Public Class VELNOVIOVisual
         Dim j As UInt32 = 0
         Dim lngSegmenti As UInt32
         Dim i As UInt32
-        ' This is Buffer.Count / 64, that is, 16 segments per bank.
-        lngSegmenti = FlashInfo.Buffer.Count >> 6
         'Protezione contro doppia attivazione
         If FlashInfo.Aperta = False Then Return False
         If FlashInfo.Chiusa Then Return False
-        ' Only flagged segments are sent, as 64 frames of one data byte each. Every frame must be
-        ' answered by the single byte 1.
+        ' This is Buffer.Count / 64, that is, 16 segments per bank.
+        lngSegmenti = FlashInfo.Buffer.Count >> 6
+        ' Only flagged segments are sent, as 64 frames of one data byte each, from the segment's
+        ' own start. Every frame must be answered by the single byte 1.
         For i = 0 To lngSegmenti - 1
             If FlashInfo.Cambiato(i) Then
                 'Scrive segmenti
                 Dim j1 As UInt32
+                j = i * 64
                 For j1 = 0 To 63
                     If Result Then
                         Dim Addr As UInt32
@@ -717,7 +722,8 @@ Public Class VELNOVIOVisual
     ''' <remarks></remarks>
     Private Function ReadFlash(ByVal Addr As UInt32, ByRef Dato As Byte) As Boolean
         ' Reads are answered only while both Aperta and Chiusa are True, which is the state after
-        ' a successful CloseFlash. With Chiusa False every call returns False.
+        ' a successful CloseFlash and during OpenFlash's copy. With Chiusa False every call
+        ' returns False.
         If FlashInfo.Aperta = False Then Return False
         If FlashInfo.Chiusa = False Then Return False
         buffTX(0) = 4

@@ -11,7 +11,7 @@ namespace SocketUDP
     /// UDP byte stream over one remote endpoint; datagram bytes beyond what a read asked for are
     /// kept in BufferTemp for the next read.
     /// </summary>
-    public class SocketUDPnocore
+    public class SocketUDP
     {
         private Queue<byte> BufferTemp = new Queue<byte>();
         private UdpClient _socket;
@@ -32,9 +32,10 @@ namespace SocketUDP
         public void Connect(IPAddress IP, int Port)
         {
             EP = new IPEndPoint(IP, Port);
-            _socket = new UdpClient();
-            // A connected UdpClient receives only datagrams from this endpoint.
-            _socket.Connect(EP);
+            // The socket is bound, not connected, so it can also send to other endpoints (the
+            // broadcast address included) and receive replies from any address.
+            _socket = new UdpClient(new IPEndPoint(IPAddress.Any, 0));
+            _socket.EnableBroadcast = true;
             _EthernetOpen = true;
         }
         public void Close()
@@ -115,7 +116,28 @@ namespace SocketUDP
         }
         public void Send(byte[] Buffer,int Bytes)
         {
-            _socket.Send(Buffer, Bytes);
+            _socket.Send(Buffer, Bytes, EP);
+        }
+        public void Send(byte[] Buffer, int Bytes, IPEndPoint EndPoint)
+        {
+            _socket.Send(Buffer, Bytes, EndPoint);
+        }
+        /// <summary>
+        /// Replaces Buffer with the next whole datagram and EndPoint with its sender; Count is not
+        /// used. With no datagram within ReadTimeout, Buffer is an empty array.
+        /// </summary>
+        public void ReadBytes(ref byte[] Buffer, int Count, ref IPEndPoint EndPoint)
+        {
+            Stopwatch timer = Stopwatch.StartNew();
+            Buffer = new byte[0];
+            while (timer.ElapsedMilliseconds <= _ReadTimeout)
+            {
+                if (_socket.Available > 0)
+                {
+                    Buffer = _socket.Receive(ref EndPoint);
+                    break;
+                }
+            }
         }
         public void DiscardInBuffer()
         {
