@@ -66,7 +66,8 @@ namespace ClassLibrary2
 
         ~VELNOVIOVisual()
         {
-            ClosePort();
+            // Close throws with no port open, and an exception in a finalizer ends the process.
+            if (Comm1.IsOpen) ClosePort();
         }
 
         public void ReadProtocol()
@@ -139,12 +140,15 @@ namespace ClassLibrary2
             // The payload goes after the length byte, so buffRX[n] is the last byte received.
             Array.Copy(buff, 0, buffRX, 1, buffRX[0]);
 
+            // The checksum covers the count byte and the whole payload, buffRX[0] to buffRX[n - 1].
             cs = 0;
-            for (int j = 0; j < buffRX[0] - 1; j++)
+            for (int j = 0; j < buffRX[0]; j++)
             {
                 cs = (cs + buffRX[j]) & 0xff;
             }
             if (buffRX[buffRX[0]] != (cs & 0xff)) throw new Exception("VELNOVIO-Visual communication response check sum error");
+            // From here on buffRX[0] holds the payload count, as the callers test it.
+            buffRX[0]--;
         }
     }
 }

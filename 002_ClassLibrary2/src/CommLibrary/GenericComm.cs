@@ -567,6 +567,10 @@ namespace CommLibrary
             /// </summary>
             private enum TipoRichiesta { List, GetIP, SetupIP, Close }
             private SocketUDP.SocketUDP SocketTX = new SocketUDP.SocketUDP();
+            /// <summary>
+            /// Where every command is sent, on port 65535; the broadcast address unless set.
+            /// </summary>
+            public IPAddress BroadcastAddress { get; set; } = IPAddress.Broadcast;
             private FaseComm FaseElenco = FaseComm.idle;
             private TipoRichiesta Request = TipoRichiesta.Close;
             /// <summary>
@@ -660,9 +664,9 @@ namespace CommLibrary
             public void StartList()
             {
                 RaiseStartScanning();
-                // All commands go to the broadcast address on port 65535; devices are addressed by
-                // MAC in the payload, not by IP.
-                SocketTX.Connect(System.Net.IPAddress.Broadcast, 65535);
+                // All commands go to BroadcastAddress on port 65535; devices are addressed by MAC
+                // in the payload, not by IP.
+                SocketTX.Connect(BroadcastAddress, 65535);
                 Request = TipoRichiesta.List;
                 FaseElenco = FaseComm.ListStart;
                 StartComm();
@@ -682,7 +686,7 @@ namespace CommLibrary
             /// <param name="IndirizzoMAC"> MAC address of the device</param>
             public void StartReadIP(string IndirizzoMAC)
             {
-                SocketTX.Connect(System.Net.IPAddress.Broadcast, 65535);
+                SocketTX.Connect(BroadcastAddress, 65535);
                 Request = TipoRichiesta.GetIP;
                 // Sequence: select by MAC, login, GIP, logout; the logout reply ends the run
                 // because the request is not List.
@@ -701,7 +705,7 @@ namespace CommLibrary
                 SelectedMAC = IndirizzoMAC;
                 OwnerSetup = Owner;
                 DeviceSetup = Device;
-                SocketTX.Connect(System.Net.IPAddress.Broadcast, 65535);
+                SocketTX.Connect(BroadcastAddress, 65535);
                 Request = TipoRichiesta.SetupIP;
                 // Sequence: A with "MAC//IP", select, login, SON owner, SDN device, SDCA 20,
                 // logout, then stop.
@@ -1083,7 +1087,7 @@ namespace CommLibrary
                 // timeout.
                 try
                 {
-                    SocketTX.Send(BufferTx, BufferTx.Count(), new IPEndPoint(IPAddress.Broadcast, 65535));
+                    SocketTX.Send(BufferTx, BufferTx.Count(), new IPEndPoint(BroadcastAddress, 65535));
                 }
                 catch (Exception)
                 {
