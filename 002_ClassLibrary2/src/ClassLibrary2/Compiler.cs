@@ -164,6 +164,7 @@ namespace ClassLibrary2
             tabJump.LineaJumpEventoNews = 0;
             tabJump.LineaJumpEventoInit = 0;
             tabJump.LineaJumpEventoRelease = 0;
+            tabJump.LineaJumpEventoEndOp = 0;
             tabJump.LineaJumpEventoInput = new int[8];
 
             Valori.Clear();
@@ -260,13 +261,13 @@ namespace ClassLibrary2
             if (tabJump.LineaJumpEventoEndOp == 0)
             {
                 CompileLine("event ENDOP");
-                CompileLine("DISABLE");
+                CompileLine("Motor.Disable()");
                 CompileLine("return");
             }
             if (tabJump.LineaJumpEventoRelease == 0)
             {
                 CompileLine("event RELEASE");
-                CompileLine("DISABLE");
+                CompileLine("Motor.Disable()");
                 CompileLine("return");
             }
 
@@ -1346,7 +1347,7 @@ namespace ClassLibrary2
                             break;
                         case ">=":
                         case "=>":
-                            if (segno) signStr = "LT"; else signStr = "QEGT";
+                            if (segno) signStr = "LT"; else signStr = "EQGT";
                             break;
                         default:
                             Errore = enumErrori.eSintassi;
@@ -1561,7 +1562,8 @@ namespace ClassLibrary2
                 {
                     etic = Val.RegName;
                     Istr = AddTestoTabulato(etic, "equ", 5);
-                    Istr = AddTestoTabulato(Istr, Val.Value.ToString(), 6);
+                    // A text or sequence name stands for its text pair index.
+                    Istr = AddTestoTabulato(Istr, Val.nText.ToString(), 6);
                     NewIstr(Istr, Val.UserName + " [" + TipoValoreToString(Val.Type) + "]", i++);
                 }
                 // List items are numbered 0, 1, 2… in declaration order among the items whose
@@ -1576,7 +1578,7 @@ namespace ClassLibrary2
                         {
                             if (eVal.RegName.ToUpper() == Val.UserName.ToUpper())
                             {
-                                etic = eVal.RegName;
+                                etic = eVal.UserName;
                                 Istr = AddTestoTabulato(etic, "EQU", 5);
                                 Istr = AddTestoTabulato(Istr, j.ToString(), 6);
                                 NewIstr(Istr, eVal.UserName + " [" + Val.UserName + "]", i++);
@@ -1965,11 +1967,11 @@ namespace ClassLibrary2
                     {
                         istr = "\tmovlw\tlow " + val.RegName;
                         NewIstr(istr);
-                        istr = "\tmovwf\tseq" + destL;
+                        istr = "\tmovwf\t" + destL;
                         NewIstr(istr);
                         istr = "\tmovlw\thigh " + val.RegName;
                         NewIstr(istr);
-                        istr = "\tmovwf\tseq" + destH;
+                        istr = "\tmovwf\t" + destH;
                         NewIstr(istr);
                     }
                 }
@@ -2068,8 +2070,10 @@ namespace ClassLibrary2
 
                         // Labels start in column 0 and instruction lines start with a tab. Once
                         // tabs become spaces and the line is split on spaces, an instruction line
-                        // has an empty first word, so only label lines pass this test.
-                        if ((Parole[0].Length > 0) && (estraiIndirizzi == true))
+                        // has an empty first word, so only label lines pass this test. An equate
+                        // names a value, not an address, and defines no label.
+                        bool equ = (Parole.GetLength(0) > 1) && (Parole[1].ToUpper() == "EQU");
+                        if ((Parole[0].Length > 0) && (estraiIndirizzi == true) && !equ)
                         {
                             NomeEtichetta = Parole[0].Trim();
                             if (TrovaIndiceValore(NomeEtichetta) >= 0) Errore = enumErrori.eLabelDuplicate;
@@ -2137,26 +2141,28 @@ namespace ClassLibrary2
                                     case "ORG":
                                         break;
                                     case "DB":
-                                        string[] dati = EstraiDati(Parole, 2);
-                                        var n = dati.GetLength(0);
-                                        var j = 0;
-                                        while (j < n)
+                                        int n = Address;
+                                        foreach (string dato in DatiDB(asmCode[i]))
                                         {
+                                            // A quoted text is written as its characters.
+                                            if (dato.StartsWith("\""))
+                                            {
+                                                foreach (char c in dato.Substring(1, dato.Length - 2)) Hex[Address++] = (byte)c;
+                                            }
                                             // In the first pass a value that does not resolve yet
                                             // is written as 0xFF, so the byte count still matches.
-                                            CodeByte(Address, dati[j], estraiIndirizzi);
-                                            j++;
+                                            else CodeByte(Address, dato, estraiIndirizzi);
                                         }
                                         // An odd number of DB bytes is padded with 0xFF so the
                                         // next item stays on an even address: three bytes take
                                         // four.
-                                        if ((n & 0x01) != 0) Hex[Address++] = 0xFF;
+                                        if (((Address - n) & 0x01) != 0) Hex[Address++] = 0xFF;
                                         break;
                                     case "EQU":
                                         break;
                                     case "DATA":
-                                        dati = EstraiDati(Parole, 2);
-                                        j = 0;
+                                        string[] dati = EstraiDati(Parole, 2);
+                                        int j = 0;
                                         while (j < dati.GetLength(0))
                                         {
                                             CodeData16(Address, dati[j], estraiIndirizzi);
@@ -2183,6 +2189,32 @@ namespace ClassLibrary2
             return Frase.Split(',');
 
         }
+        /// <summary>
+        /// The items after DB, read from the listing line itself so that a quoted text keeps its
+        /// blanks, commas and semicolons. A text stays quoted, with each \" turned into ".
+        /// </summary>
+        private List<string> DatiDB(string Linea)
+        {
+            List<string> dati = new List<string>();
+            string Frase = System.Text.RegularExpressions.Regex.Match(Linea, @"^\S*\s+DB\s+(.*)$", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Groups[1].Value;
+            string item = "";
+            bool testo = false;
+            for (int k = 0; k < Frase.Length; k++)
+            {
+                char c = Frase[k];
+                if (testo && (c == '\\') && (k + 1 < Frase.Length)) c = Frase[++k];
+                else if (c == '"') testo = !testo;
+                else if (!testo && (c == ';')) break;
+                if (!testo && (c == ','))
+                {
+                    dati.Add(item.Trim());
+                    item = "";
+                }
+                else item += c;
+            }
+            dati.Add(item.Trim());
+            return dati;
+        }
         private int CodeByte(int address, string Text, bool ignore)
         {
             bool ok = TryGetConst(Text, out int Num, 8);
@@ -2199,7 +2231,7 @@ namespace ClassLibrary2
         }
         private int CodeData16(int start, string Text, bool ignore)
         {
-            bool ok = TryGetConst(Text, out int Num, 8);
+            bool ok = TryGetConst(Text, out int Num, 16);
             if (!ok) if (ignore == true)
                 {
                     Num = 0xFF;
@@ -2362,25 +2394,25 @@ namespace ClassLibrary2
                     dest.bitmask = "0111_bbba_ffff_ffff"; break;
                 case "BC":
                     dest.Tipo = enumInstruction.iBrachShort;
-                    dest.bitmask = "1110_0000_nnnn_nnnn"; break;
+                    dest.bitmask = "1110_0010_nnnn_nnnn"; break;
                 case "BN":
                     dest.Tipo = enumInstruction.iBrachShort;
-                    dest.bitmask = "1110_0000_nnnn_nnnn"; break;
+                    dest.bitmask = "1110_0110_nnnn_nnnn"; break;
                 case "BNC":
                     dest.Tipo = enumInstruction.iBrachShort;
-                    dest.bitmask = "1110_0000_nnnn_nnnn"; break;
+                    dest.bitmask = "1110_0011_nnnn_nnnn"; break;
                 case "BNN":
                     dest.Tipo = enumInstruction.iBrachShort;
-                    dest.bitmask = "1110_0000_nnnn_nnnn"; break;
+                    dest.bitmask = "1110_0111_nnnn_nnnn"; break;
                 case "BNOV":
                     dest.Tipo = enumInstruction.iBrachShort;
-                    dest.bitmask = "1110_0000_nnnn_nnnn"; break;
+                    dest.bitmask = "1110_0101_nnnn_nnnn"; break;
                 case "BNZ":
                     dest.Tipo = enumInstruction.iBrachShort;
-                    dest.bitmask = "1110_0000_nnnn_nnnn"; break;
+                    dest.bitmask = "1110_0001_nnnn_nnnn"; break;
                 case "BOV":
                     dest.Tipo = enumInstruction.iBrachShort;
-                    dest.bitmask = "1110_0000_nnnn_nnnn"; break;
+                    dest.bitmask = "1110_0100_nnnn_nnnn"; break;
                 case "BRA":
                     dest.Tipo = enumInstruction.iBranchLong;
                     dest.bitmask = "1101_0nnn_nnnn_nnnn"; break;
@@ -2486,56 +2518,89 @@ namespace ClassLibrary2
             dest.bitmask = dest.bitmask.Replace(" ", "");
             return dest;
         }
+        /// <summary>
+        /// Encodes one instruction from its mask: each letter field is filled from the operands,
+        /// each resolved with TryGetConst at its field's width. A symbol defined outside the listing
+        /// (a controller register or routine) leaves its field 0. A branch's offset counts words
+        /// from the next instruction to the label.
+        /// </summary>
         private bool CompletaCodice(ref InfoIstr Istr, string[] Param, int Start = 0)
         {
-            bool ok;
-            UInt32 Num;
+            bool ok, esterno;
+            UInt32 Num = 0, Num2 = 0;
 
             // A 16-character mask leaves maskword2 empty; a 32-character mask splits into its two
-            // words.
+            // words, and its last 16 characters are the first program word. The fields are filled
+            // with the first program word first, where the high bits of a split field lie.
             string maskword = Istr.bitmask.Substring(0, 16);
             string maskword2 = Istr.bitmask.Substring(16);
-            string s1, s2;
-            byte[] myByte = new byte[4];
+            string m = maskword2 + maskword;
+            string[] op = EstraiDati(Param, Start);
 
             switch (Istr.Tipo)
             {
                 case enumInstruction.iBranchLong:
-                    ok = (maskword.Length == 16) && (maskword2.Length == 0);
-                    if (ok)
-                    {
-                        ok = TryGetConst(Param[Start], out Num, 11);
-                    }
-
+                case enumInstruction.iBrachShort:
+                    ok = Operando(op[0], 11, out Num, out esterno);
+                    int salto = esterno ? 0 : ((int)Num - (Address + 2)) / 2;
+                    int limite = (Istr.Tipo == enumInstruction.iBranchLong) ? 1024 : 128;
+                    ok = ok && (salto >= -limite) && (salto < limite);
+                    m = Campo(m, 'n', (UInt32)salto);
                     break;
                 case enumInstruction.iLiteral:
-                    ok = (maskword.Length == 16) && (maskword2.Length == 0);
-                    if (ok)
-                    {
-                        ok = TryGetConst(Param[Start], out Num, 8);
-                        if (ok)
-                        {
-                            // For literal instructions the upper eight mask bits are the opcode
-                            // and the lower eight must be the literal field. MOVLW 0x05: opcode
-                            // 00001110 is 0x0E, literal 0x05, code 0x0E05.
-                            s2 = maskword.Substring(0, 8);
-                            s1 = maskword.Substring(8, 8);
-                            if (s1 != "kkkkkkkk") ok = false;
-                            if (ok)
-                            {
-                                myByte[0] = (byte)Num;
-                                myByte[1] = (byte)Bin(s2);
-                                Istr.codice = BitConverter.ToUInt16(myByte, 0);
-                            }
-                        }
-                    }
+                    // A literal that does not resolve leaves its field 0.
+                    Operando(op[0], 8, out Num, out esterno);
+                    m = Campo(m, 'k', Num);
                     ok = true;
+                    break;
+                case enumInstruction.iByteWithoutDest:
+                    ok = Operando(op[0], 8, out Num, out esterno);
+                    if (op.Length > 1) ok = ok && Operando(op[1], 1, out Num2, out esterno);
+                    m = Campo(Campo(m, 'f', Num), 'a', Num2);
+                    break;
+                case enumInstruction.iByteToByte:
+                    // movff source,destination: the source in the first word, 12 bits each.
+                    ok = (op.Length == 2) && Operando(op[0], 12, out Num, out esterno) && Operando(op[1], 12, out Num2, out esterno);
+                    m = Campo(m, 'f', (Num << 12) | Num2);
+                    break;
+                case enumInstruction.iFSR:
+                    ok = (op.Length == 2) && Operando(op[0], 2, out Num, out esterno) && Operando(op[1], 12, out Num2, out esterno);
+                    m = Campo(Campo(m, 'f', Num), 'k', Num2);
                     break;
                 default:
                     ok = false;
                     break;
             }
+            Istr.codice = Bin(m.Substring(maskword2.Length) + m.Substring(0, maskword2.Length));
             return ok;
+        }
+        /// <summary>
+        /// Resolves an operand for a field of bits bits. A name that the listing doesn't define and
+        /// that is no number is a symbol of the controller: it gives 0 and sets esterno.
+        /// </summary>
+        private bool Operando(string Text, int bits, out UInt32 Num, out bool esterno)
+        {
+            esterno = false;
+            if (TryGetConst(Text, out Num, bits)) return true;
+            Text = Text.Trim();
+            esterno = (Text.Length > 0) && !char.IsDigit(Text[0]) && (TrovaIndiceValore(Text) < 0);
+            return esterno;
+        }
+        /// <summary>
+        /// Writes the low bits of Num into the positions of letter, the last position taking bit 0.
+        /// </summary>
+        private string Campo(string mask, char letter, UInt32 Num)
+        {
+            char[] c = mask.ToCharArray();
+            for (int i = c.Length - 1; i >= 0; i--)
+            {
+                if (c[i] == letter)
+                {
+                    c[i] = ((Num & 1) != 0) ? '1' : '0';
+                    Num >>= 1;
+                }
+            }
+            return new string(c);
         }
         private int MemoryControl(int OPcode, int Literal, bool ToFileRegister, bool AccessBSR, int FileAddress, int BitNumber)
         {
