@@ -132,32 +132,26 @@ Public Class VELNOVIOVisualTests
         Assert.False(v.CloseFlash())
         Assert.False(v.ApriComunicazione("COM99"))
         Assert.False(v.ApriComunicazione("XYZ"))
-        Using device As New Instrument(0, 40, 8)
+        ' The counter's gate: Estensioni below 51, or NVRAM byte 11 outside 11..254.
+        For Each gate In {New Byte() {40, 20}, New Byte() {60, 255}}
+            Using device As New Instrument(0, gate(0), 8)
+                v = Apri(device)
+                device.Nvram(11) = gate(1)
+                device.Nvram(72) = 5
+                Dim total As ULong = 99
+                Assert.True(v.ReadCounter(total))
+                Assert.Equal(0UL, total)
+                Assert.True(v.WriteCounter(1234))
+                Assert.Equal(CByte(5), device.Nvram(72))
+            End Using
+        Next
+        Using device As New Instrument(0, 30, 8)
             v = Apri(device)
-            device.Nvram(11) = 20
-            device.Nvram(72) = 5
-            Dim total As ULong = 99
-            Assert.True(v.ReadCounter(total))
-            Assert.Equal(0UL, total)
-            Assert.True(v.WriteCounter(1234))
-            Assert.Equal(CByte(5), device.Nvram(72))
-            device.Estensioni = 30
-            Assert.True(v.ReadProtocollo())
             Dim coefficient As Integer = 5
             Dim frames = device.Frames.Count
             Assert.True(v.ReadDeformationCoefficient(coefficient))
             Assert.Equal(0, coefficient)
             Assert.Equal(frames, device.Frames.Count)
-        End Using
-        Using device As New Instrument(0, 60, 8)
-            v = Apri(device)
-            device.Nvram(11) = 255
-            device.Nvram(72) = 5
-            Dim total As ULong = 99
-            Assert.True(v.ReadCounter(total))
-            Assert.Equal(0UL, total)
-            Assert.True(v.WriteCounter(1234))
-            Assert.Equal(CByte(5), device.Nvram(72))
             Assert.True(v.OpenFlash(&H1000, &H400))
             Assert.False(v.WriteFlash(&HFFF, 1))
             Assert.False(v.WriteFlash(&H1400, 1))

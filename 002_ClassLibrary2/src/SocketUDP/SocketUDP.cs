@@ -18,6 +18,10 @@ namespace SocketUDP
         private int _ReadTimeout=1000;
         private bool _EthernetOpen = false;
         private IPEndPoint EP;
+        /// <summary>
+        /// The endpoint given to Connect, where Send(byte[], int) goes; Receive changes EP only.
+        /// </summary>
+        private IPEndPoint Remote;
         public int ReadTimeout
         {
             get { return _ReadTimeout; }
@@ -32,6 +36,7 @@ namespace SocketUDP
         public void Connect(IPAddress IP, int Port)
         {
             EP = new IPEndPoint(IP, Port);
+            Remote = EP;
             // The socket is bound, not connected, so it can also send to other endpoints (the
             // broadcast address included) and receive replies from any address.
             _socket = new UdpClient(new IPEndPoint(IPAddress.Any, 0));
@@ -116,7 +121,7 @@ namespace SocketUDP
         }
         public void Send(byte[] Buffer,int Bytes)
         {
-            _socket.Send(Buffer, Bytes, EP);
+            _socket.Send(Buffer, Bytes, Remote);
         }
         public void Send(byte[] Buffer, int Bytes, IPEndPoint EndPoint)
         {
