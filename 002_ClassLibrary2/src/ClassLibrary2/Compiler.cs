@@ -2571,7 +2571,8 @@ namespace ClassLibrary2
                     ok = false;
                     break;
             }
-            Istr.codice = Bin(m.Substring(maskword2.Length) + m.Substring(0, maskword2.Length));
+            // A kind not encoded here keeps letters in its mask, which Bin can't read.
+            if (ok) Istr.codice = Bin(m.Substring(maskword2.Length) + m.Substring(0, maskword2.Length));
             return ok;
         }
         /// <summary>
