@@ -139,12 +139,16 @@ Public Class FFormatUSB
         NomeStrumento = TextBox2.Text
         ' Names are padded to 20 characters to line up the date column; longer names push it
         ' right.
+        Dim Fine As Integer = RichTextBox1.TextLength
         RichTextBox1.AppendText(SeriaNumeber & "  " & NomeStrumento & Space(Math.Max(0, 20 - Len(NomeStrumento))) & Format(Now, "dd/MM/yyyy") & "  " & TextBox3.Text & ControlChars.CrLf)
         If SalvaFile() Then
             Me.DialogResult = DialogResult.Yes
             Me.Close()
         Else
             MsgBox("Non è stato possibile salvare il file " & FileLocale, MsgBoxStyle.Exclamation)
+            ' The line is taken out again, so that a retry does not add it twice.
+            RichTextBox1.Select(Fine, RichTextBox1.TextLength - Fine)
+            RichTextBox1.SelectedText = ""
             If FileLocale = "" And FileServer = "" Then
                 Me.DialogResult = DialogResult.Yes
             End If
@@ -161,9 +165,11 @@ Public Class FFormatUSB
         End Try
         Try
             RichTextBox1.SaveFile(FileServer)
+            If FileLocale = "" Then OK = True
         Catch ex As Exception
         End Try
-        ' Only the local save decides the result; a server save failure is ignored.
+        ' The local save decides the result, and a server save failure is ignored; with no local
+        ' file configured, the server save decides.
         Return OK
     End Function
 End Class

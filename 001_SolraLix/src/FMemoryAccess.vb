@@ -162,9 +162,13 @@ Public Class FMemoryAccess
         continua = Strumento.WriteServodriver4bytes(Address, value)
       Else
         Dim Buffer(0) As Byte
-        ' Only one byte is sent here, so the value must lie in 0 to 255.
-        Buffer(0) = value
-        continua = Strumento.WriteMemory(Address, 1, Buffer)
+        ' Only one byte is sent here, so a value above 255 is not written.
+        Try
+          Buffer(0) = value
+          continua = Strumento.WriteMemory(Address, 1, Buffer)
+        Catch ex As Exception
+          continua = False
+        End Try
       End If
       ' The read-back runs whether or not the write succeeded, so the boxes show what the device
       ' reports.

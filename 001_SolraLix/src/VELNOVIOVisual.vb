@@ -390,8 +390,8 @@ Public Class VELNOVIOVisual
         If ok Then ok = buffRX(0) <= 50
         If ok = False Then
             ' When the attempts fail, AttivaComunicazionePC is tried. If it returns True, the
-            ' reply reading below runs on the count already in buffRX(0).
-            ok = AttivaComunicazionePC()
+            ' reply reading below runs on the count already in buffRX(0), if buffRX can hold it.
+            ok = AttivaComunicazionePC() AndAlso buffRX(0) <= 50
         End If
         If ok Then
             Dim Chk As Long
@@ -563,7 +563,7 @@ Public Class VELNOVIOVisual
         'Legge primi bytes (nel banco)
         Dim i As Int32
         ' ReadFlash answers only while Aperta and Chiusa are both True, so both are set for the
-        ' copy below; Aperta then takes the result of the reads.
+        ' copy below; Aperta then takes the result of the reads and of the bank step.
         FlashInfo.Aperta = True
         FlashInfo.Chiusa = True
         For i = 0 To Offset1 - 1
@@ -586,7 +586,6 @@ Public Class VELNOVIOVisual
             FlashInfo.Cambiato(i) = ((i * 64) < Offset1) Or ((i * 64) >= (Offset1 + FlashInfo.Dimensione))
         Next i
         'Blocca i bytes di start per il controllo del seriale
-        FlashInfo.Aperta = Result
         For i = 0 To FlashInfo.Banchi - 1
             If Result Then
                 'Blocca i segmenti
@@ -604,8 +603,8 @@ Public Class VELNOVIOVisual
                 If Result Then Result = (buffRX(0) = 1) And (buffRX(1) = 1)
             End If
         Next i
-        ' Aperta reflects only the reads above, so it can be True while the bank step returned
-        ' False. Chiusa is cleared whenever Aperta is True.
+        ' Aperta reflects the reads and the bank step. Chiusa is cleared whenever Aperta is True.
+        FlashInfo.Aperta = Result
         If FlashInfo.Aperta Then FlashInfo.Chiusa = False
         Return Result
     End Function
@@ -877,8 +876,8 @@ Public Class VELNOVIOVisual
             buffTX(3) = Addrbit(0)
             buffTX(4) = Addrbit(1)
             Result = Invia()
-            Buffer(Counter) = buffRX(1)
-            Result = (buffRX(0) = 1)
+            If Result Then Buffer(Counter) = buffRX(1)
+            If Result Then Result = (buffRX(0) = 1)
             If Result = False Then Exit For
         Next
         Return Result

@@ -31,6 +31,11 @@ Public Class DialogTests
                 Click(form, "cmdWrite")
                 Assert.Equal(CByte(5), device.PicMemory(&H20))
                 Assert.Equal({"5", "5", "00000101"}, Values(form))
+                ' A value over 255 doesn't fit the byte sent: the cell keeps its value.
+                Box(form, "txtValDec").Text = "300"
+                Click(form, "cmdWrite")
+                Assert.Equal(CByte(5), device.PicMemory(&H20))
+                Assert.Equal({"5", "5", "00000101"}, Values(form))
                 Box(form, "txtValBin").Text = "11110"
                 Assert.Equal({"30", "1E", "11110"}, Values(form))
                 Box(form, "txtValHex").Text = "FF"
@@ -100,6 +105,18 @@ Public Class DialogTests
             form.Show()
             Assert.Equal("1", Box(form, "TextBox1").Text)
         End Using
+        ' With only the server list configured, saving it is success. A message box, shown on
+        ' failure, is closed so that the test fails instead of waiting.
+        File.WriteAllText(config, "FileServerSN = " & server & vbCrLf)
+        File.WriteAllText(server, Rtf("MR300045  Gamma"))
+        Using form As New FFormatUSB With {.FileConfig = config, .IDStrumento = 3, .NomeStrumento = "Eta"},
+              closer As New Timer With {.Interval = 300, .Enabled = True}
+            AddHandler closer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f IsNot form).ToList().ForEach(Sub(f) f.Close())
+            form.Show()
+            Click(form, "Button2")
+            Assert.Equal(DialogResult.Yes, form.DialogResult)
+        End Using
+        Assert.Contains("MR300046  Eta", Saved(server))
         Directory.Delete(folder, True)
     End Sub
 

@@ -159,5 +159,35 @@ Public Class VELNOVIOVisualTests
             Assert.False(v.ReadProtocollo())
             Assert.False(v.WriteNVRam1Byte(1, 1))
         End Using
+        ' A reply whose count byte is past the 51-byte buffer, then 60 bytes after the reconnect
+        ' zero's echo.
+        Using peer As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 0))
+            Dim echo As New Threading.Thread(
+                Sub()
+                    Dim frame As Integer, armed As Boolean, from As Net.IPEndPoint = Nothing
+                    Try
+                        Do
+                            For Each b In peer.Receive(from)
+                                Dim answer As New List(Of Byte) From {b}
+                                If frame = 0 And b = 0 Then
+                                    If armed Then answer.AddRange(Enumerable.Repeat(CByte(1), 60))
+                                    armed = False
+                                Else
+                                    frame = (frame + 1) Mod 4
+                                    armed = frame = 0
+                                    If armed Then answer.Add(60)
+                                End If
+                                peer.Send(answer.ToArray(), answer.Count, from)
+                            Next
+                        Loop
+                    Catch ex As Exception
+                        ' The socket is closed at the end of the test.
+                    End Try
+                End Sub) With {.IsBackground = True}
+            echo.Start()
+            v = New VELNOVIOVisual
+            Assert.True(v.ApriComunicazione("IP:127.0.0.1:" & CType(peer.Client.LocalEndPoint, Net.IPEndPoint).Port))
+            Assert.False(v.ReadProtocollo())
+        End Using
     End Sub
 End Class

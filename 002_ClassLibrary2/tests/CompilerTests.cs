@@ -1,5 +1,6 @@
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Text.RegularExpressions;
 using ClassLibrary2;
 using Xunit;
@@ -41,7 +42,7 @@ Module Sequence
             Motor.Disable()
         ENDIF
         Mode = Other
-        Intrument.ResetOut(Pause)
+        Instrument.ResetOut(Pause)
     return
     event RELEASE
         Motor.Disable()
@@ -78,7 +79,7 @@ Module Sequence
         Compile(compiler, Declarations + Start + Handlers + "End Module\n", out string[] listing);
         Block(listing,
             "seq_Hello equ 0 ; HELLO [TEXT]", "seq_Main equ 1 ; MAIN [SEQUENCE]",
-            "ModeA EQU 0 ; MODEA [MODE]", "ModeB EQU 1 ; MODEB [MODE]",
+            "seq_ModeA EQU 0 ; MODEA [MODE]", "seq_ModeB EQU 1 ; MODEB [MODE]",
             "seq_Home EQU 1250 ; HOME [POSITION]", "seq_Slow EQU 32 ; SLOW [SPEED]",
             "seq_TargetL equ seqJOB00 ; TARGET [POSITION BYTE LOW]", "seq_TargetH equ seqJOB01 ; TARGET [POSITION BYTE HIGH]",
             "seq_Pause equ seqPHASE00 ; PAUSE [TIMER]", "seq_Mode equ seqCONF00 ; MODE [LIST]", "seq_Other equ seqCONF01 ; OTHER [LIST]",
@@ -101,7 +102,7 @@ Module Sequence
             "seq009 ; EVENT ENDOP", "seqIF_002 ; IF MODE = OTHER THEN", "movff seq_Mode,seqV1L", "movff seq_Other,seqV2L",
             "rcall SEQ_TestByteEQ", "bz seqELSE_002", "movlw seqFUN_DISABLE ; MOTOR.DISABLE()", "bra SEQ_EXE_FUN", "seq010",
             "seqELSE_002 ; ENDIF", "seqENDIF_002 ; ENDIF", "lfsr 0,seq_Mode", "movff seq_Other,POSTINC0",
-            "movff seq_Pause,seqV0L", "rcall ResetOutput ; INTRUMENT.RESETOUT(PAUSE)", "bra SEQ_RETURN ; RETURN", "",
+            "movff seq_Pause,seqV0L", "rcall ResetOutput ; INSTRUMENT.RESETOUT(PAUSE)", "bra SEQ_RETURN ; RETURN", "",
             "seq011 ; EVENT RELEASE", "movlw seqFUN_DISABLE ; MOTOR.DISABLE()", "bra SEQ_EXE_FUN", "seq012", "bra SEQ_RETURN ; RETURN", "",
             "seqMENUtable DB 5, 22, 22, 22, 22, 22", "DATA seqval_Target", "DATA seqval_Pause", "DATA seqval_Mode", "DATA seqval_Other", "DATA seqval_Limit", "",
             "seqval_Target DB 1, 1, 32, 0, 2, \"Target\", 0x0", "seqval_Pause DB 2, 4, 64, 0, 3, \"Pause\", 0x0",
@@ -116,6 +117,23 @@ Module Sequence
         Block(listing, "seqEVENTtable DB 0,0,0,1,9,11,0,0,0,0,0,7,0,0,0,0");
         Block(listing, "seq009 ; EVENT ENDOP", "movlw seqFUN_DISABLE ; MOTOR.DISABLE()", "bra SEQ_EXE_FUN", "seq010", "bra SEQ_RETURN ; RETURN", "",
             "seq011 ; EVENT RELEASE", "movlw seqFUN_DISABLE ; MOTOR.DISABLE()", "bra SEQ_EXE_FUN", "seq012", "bra SEQ_RETURN ; RETURN");
+
+        // An apostrophe inside a quoted text is part of the text; outside, it starts a comment.
+        Assert.Equal(Compiler.enumErrori.eNone, Compile(compiler, Declarations + "    NEWTEXT(Axis, \"L'asse\") ' the axis\nEnd Module\n", out listing));
+        Block(listing, "seqtxt_Axis_L1 DB \"L'asse\", 0x0");
+    }
+
+    [Fact]
+    public void C1_LiteralsTakeTheValuesOfTheirEquates()
+    {
+        Compiler compiler = new Compiler();
+        Compile(compiler, Declarations + "    NEWCONST(Wait, Timer, 2.5)\n" + Start + "    event RELEASE\n        Instrument.SetOut(Wait)\n    return\nEnd Module\n", out _);
+        int[] hex = (int[])typeof(Compiler).GetField("Hex", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(compiler);
+        string code = string.Join(",", hex.Select(b => b.ToString("X2")));
+        // Target = Home: movlw low 1250, movwf POSTINC0, movlw high 1250, movwf POSTINC0.
+        Assert.Contains("E2,0E,00,6E,04,0E,00,6E", code);
+        // Instrument.SetOut(Wait): movlw 25, movwf seqV0L.
+        Assert.Contains("19,0E,00,6E", code);
     }
 
     [Fact]
@@ -124,6 +142,7 @@ Module Sequence
         Compiler compiler = new Compiler();
         Assert.Equal(Compiler.enumErrori.eNone, Compile(compiler, Declarations + Start + Handlers + "End Module\n", out _));
         Assert.Equal(Compiler.enumErrori.eNone, Compile(compiler, Declarations + Start + "End Module\n", out _));
+        Assert.Equal(Compiler.enumErrori.eNone, Compile(compiler, Declarations + "    Dim Lamp As Lanvotro.Output = New Lanvotro.Output(\"Lamp\", 3)\nEnd Module\n", out _));
     }
 
     [Fact]
@@ -139,5 +158,10 @@ Module Sequence
         Assert.Equal(Compiler.enumErrori.eNoTest, Compile(compiler, Declarations + "    event START\n        IF Target >= Home\nEnd Module\n", out _));
         Assert.Equal(Compiler.enumErrori.eTipoValore, Compile(compiler, Declarations + "    NEWPARAMETER(Weight, \"Weight\", Mass, JobLevel, NullPassword)\nEnd Module\n", out _));
         Assert.Equal(Compiler.enumErrori.eSintassi, Compile(compiler, Declarations + "    event START\n        Motor.Fly()\nEnd Module\n", out _));
+        // A literal wider than 8 bits: 30.0 s is 300 tenths.
+        Assert.Equal(Compiler.enumErrori.eNoParam, Compile(compiler, Declarations + "    NEWCONST(Long, Timer, 30)\n    event START\n        Instrument.SetOut(Long)\n    return\nEnd Module\n", out _));
+        // A line that throws leaves the source file closed for the next compile.
+        Assert.Throws<System.InvalidOperationException>(() => Compile(compiler, Declarations + "    event START\n        ELSE\nEnd Module\n", out _));
+        Assert.Equal(Compiler.enumErrori.eNone, Compile(compiler, Declarations + Start + "End Module\n", out _));
     }
 }

@@ -1,3 +1,4 @@
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using Xunit;
@@ -23,6 +24,13 @@ public class SocketUDPTests
             socket.ReadBytes(ref buffer, 1, ref sender);
             Assert.Equal(new byte[] { 7, 8, 9, 10, 11 }, buffer);
             Assert.Equal(peerEP, sender);
+
+            // Bytes kept from one datagram come before those of the next.
+            peer.Send(new byte[] { 1, 2, 3 }, 3, from);
+            peer.Send(new byte[] { 4, 5 }, 2, from);
+            socket.ReadBytes(buffer, 1);
+            socket.ReadBytes(buffer, 4);
+            Assert.Equal(new byte[] { 2, 3, 4, 5 }, buffer.Take(4));
 
             socket.ReadTimeout = 50;
             socket.ReadBytes(ref buffer, 1, ref sender);

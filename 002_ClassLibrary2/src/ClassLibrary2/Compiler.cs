@@ -249,13 +249,19 @@ namespace ClassLibrary2
 
             // lettura programma
             FileSystem.FileOpen(1, SourceFile, OpenMode.Input);
-            while (!FileSystem.EOF(1))
+            try
             {
-                prog = FileSystem.LineInput(1);
-                CompileLine(prog);
+                while (!FileSystem.EOF(1))
+                {
+                    prog = FileSystem.LineInput(1);
+                    CompileLine(prog);
+                }
             }
-
-            FileSystem.FileClose(1);
+            finally
+            {
+                // A line that throws still leaves file number 1 free for the next compile.
+                FileSystem.FileClose(1);
+            }
             // ENDOP and RELEASE always get a handler. When the source has none, a default one is
             // compiled after the source and receives the next line number.
             if (tabJump.LineaJumpEventoEndOp == 0)
@@ -312,10 +318,10 @@ namespace ClassLibrary2
         }
         /// <summary>
         /// Prepares one source line. It drops leading '?' characters, cuts the line at the first
-        /// apostrophe, turns tabs into spaces, and replaces each quoted text with a number pointing
-        /// into TextList. The first text of a compile becomes "1" and the second "3": each text
-        /// adds two entries and the number is the index of the second one, so (n - 1) / 2 is the
-        /// pair index.
+        /// apostrophe outside quotes, turns tabs into spaces, and replaces each quoted text with a
+        /// number pointing into TextList. The first text of a compile becomes "1" and the second
+        /// "3": each text adds two entries and the number is the index of the second one, so
+        /// (n - 1) / 2 is the pair index.
         /// </summary>
         private string EstraiStringhe(string Linea)
         {
@@ -332,6 +338,8 @@ namespace ClassLibrary2
             }
             if (i > 0) Istr = Istr.Substring(i);
             i = Istr.IndexOf("'");
+            // An apostrophe after an odd number of quotes lies inside a text.
+            while ((i >= 0) && (Istr.Substring(0, i).Count(c => c == '"') % 2 == 1)) i = Istr.IndexOf("'", i + 1);
             if (i >= 0) Istr = Istr.Substring(0, i);
             Istr = Istr.Replace('\t', ' ');
 
@@ -873,6 +881,7 @@ namespace ClassLibrary2
                         }
                         else Errore = enumErrori.eSintassi;
                         break;
+                    case "INSTRUMENT.RESETOUT":
                     case "INTRUMENT.RESETOUT":
                         if (parole.Count() == 2)
                         {
@@ -941,7 +950,7 @@ namespace ClassLibrary2
                         {
                             if (parole[2].ToUpper() == "AS")
                             {
-                                if (parole[3].ToUpper() == "LANVOTRO.PARAMETER")
+                                if ((parole[3].ToUpper() == "LANVOTRO.PARAMETER") || (parole[3].ToUpper() == "LANVOTRO.OUTPUT") || (parole[3].ToUpper() == "LANVOTRO.INPUT"))
                                 {
                                     if (parole[4].ToUpper() == "=")
                                     {
@@ -1321,6 +1330,8 @@ namespace ClassLibrary2
                     }
 
                 }
+                // An unknown name, or sizes with no test routine, leave no routine to call.
+                if (tipo == "") Errore = enumErrori.eSintassi;
 
                 if (Errore == enumErrori.eNone)
                 {
@@ -1568,7 +1579,7 @@ namespace ClassLibrary2
                 }
                 // List items are numbered 0, 1, 2… in declaration order among the items whose
                 // RegName names this list, compared without case. Items A then B of list L become
-                // A EQU 0 and B EQU 1.
+                // seq_A EQU 0 and seq_B EQU 1.
                 if (Val.Type == Lanvotro.ValueType.List)
                 {
                     j = 0;
@@ -1578,7 +1589,7 @@ namespace ClassLibrary2
                         {
                             if (eVal.RegName.ToUpper() == Val.UserName.ToUpper())
                             {
-                                etic = eVal.UserName;
+                                etic = valPrefix + eVal.UserName;
                                 Istr = AddTestoTabulato(etic, "EQU", 5);
                                 Istr = AddTestoTabulato(Istr, j.ToString(), 6);
                                 NewIstr(Istr, eVal.UserName + " [" + Val.UserName + "]", i++);
@@ -2071,9 +2082,11 @@ namespace ClassLibrary2
                         // Labels start in column 0 and instruction lines start with a tab. Once
                         // tabs become spaces and the line is split on spaces, an instruction line
                         // has an empty first word, so only label lines pass this test. An equate
-                        // names a value, not an address, and defines no label.
-                        bool equ = (Parole.GetLength(0) > 1) && (Parole[1].ToUpper() == "EQU");
-                        if ((Parole[0].Length > 0) && (estraiIndirizzi == true) && !equ)
+                        // names its value, and defines no symbol when that value is a controller
+                        // register that the listing doesn't define.
+                        bool equ = (Parole.GetLength(0) > 2) && (Parole[1].ToUpper() == "EQU");
+                        int valore = Address;
+                        if ((Parole[0].Length > 0) && (estraiIndirizzi == true) && (!equ || TryGetConst(Parole[2], out valore)))
                         {
                             NomeEtichetta = Parole[0].Trim();
                             if (TrovaIndiceValore(NomeEtichetta) >= 0) Errore = enumErrori.eLabelDuplicate;
@@ -2081,8 +2094,9 @@ namespace ClassLibrary2
                             v.UserName = NomeEtichetta;
                             v.Define = enumDefineType.dtCOSTANTE;
                             v.Type = Lanvotro.ValueType.Int;
-                            // A label's value is its byte offset in Hex at the point it appears.
-                            v.Value = Address;
+                            // A label's value is its byte offset in Hex at the point it appears;
+                            // an equate's is the value it names.
+                            v.Value = valore;
                             v.FlagBit = 0;
                             v.Famiglia = Lanvotro.ValueLevel.JobLevel;
                             Valori.Add(v);
@@ -2548,10 +2562,11 @@ namespace ClassLibrary2
                     m = Campo(m, 'n', (UInt32)salto);
                     break;
                 case enumInstruction.iLiteral:
-                    // A literal that does not resolve leaves its field 0.
-                    Operando(op[0], 8, out Num, out esterno);
-                    m = Campo(m, 'k', Num);
-                    ok = true;
+                    // "low X" and "high X" take a byte of the 16-bit X.
+                    int parte = Array.IndexOf(new[] { "LOW", "HIGH" }, Param[Start].ToUpper());
+                    if (parte >= 0) ok = Operando(Param[Start + 1], 16, out Num, out esterno);
+                    else ok = Operando(op[0], 8, out Num, out esterno);
+                    m = Campo(m, 'k', Num >> (8 * Math.Max(parte, 0)));
                     break;
                 case enumInstruction.iByteWithoutDest:
                     ok = Operando(op[0], 8, out Num, out esterno);

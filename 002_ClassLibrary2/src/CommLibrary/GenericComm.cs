@@ -172,9 +172,9 @@ namespace CommLibrary
             switch (TipoComm)
             {
                 case tipoporta.tipoRS:
-                    // SerialPort.Read may return fewer than count bytes and the count is
-                    // discarded, so on RS232 the buffer can be partly filled without an error.
-                    Comm1.Read(buffer, 0,count);
+                    // SerialPort.Read may return fewer than count bytes, so it is called until
+                    // the buffer is full; a timeout throws, as on the other lines.
+                    for (int letti = 0; letti < count; ) letti += Comm1.Read(buffer, letti, count - letti);
                     break;
                 case tipoporta.tipoUSB:
                     USB.ReadBytes(buffer, count);

@@ -102,7 +102,8 @@ namespace SocketUDP
                     throw new TimeoutException("ReadByte in SocketUDP Exception");
 
                 }
-                if (_socket.Available > 0)
+                // A new datagram is taken only once the queued bytes are read, so the order holds.
+                if ((BufferTemp.Count == 0) && (_socket.Available > 0))
                 {
                     byte[] buffer = _socket.Receive(ref EP);
                     foreach (byte b in buffer)
