@@ -127,7 +127,7 @@ Public Class VELNOVIOVisual
         ' bytes, Estensioni then Protocollo, and they are stored even when the count differs.
         ' Estensioni then gates the counter and deformation coefficient calls.
         buffTX(0) = 2
-        buffTX(1) = 1
+        buffTX(1) = cmd01
         If Invia() Then
             _Estensioni = buffRX(1)
             _Protocollo = buffRX(2)
@@ -861,7 +861,6 @@ Public Class VELNOVIOVisual
         Dim Counter As UInt32
         Dim Addr As UInt32
         Dim Addrbit() As Byte
-        Addrbit = BitConverter.GetBytes(Indirizzo)
         Dim Result As Boolean
         Result = True
         For Counter = 0 To Dimensione - 1
@@ -895,7 +894,6 @@ Public Class VELNOVIOVisual
         Dim Counter As UInt32
         Dim Addr As UInt32
         Dim Addrbit() As Byte
-        Addrbit = BitConverter.GetBytes(Indirizzo)
         Dim Result As Boolean
         Result = True
         For Counter = 0 To Dimensione - 1
@@ -938,14 +936,10 @@ Public Class VELNOVIOVisual
 
     Public Function ReadServodriver4bytes(ByVal Indirizzo As UInt32, ByRef Valore As UInt32) As Boolean
         Dim Counter As UInt32
-        Dim Addr As UInt32
-        Dim Bittmp() As Byte
-        Bittmp = BitConverter.GetBytes(Indirizzo)
         Dim Result As Boolean
         Result = True
-        Addr = Indirizzo + Counter
         Dim BitAddr() As Byte
-        BitAddr = BitConverter.GetBytes(Addr)
+        BitAddr = BitConverter.GetBytes(Indirizzo)
         ' Only the two low bytes of Indirizzo are sent, high byte first, after the fixed bytes 07
         ' and 03. Example: &H5A010107 goes out as 01 07.
         buffTX(0) = &H9 ' lng msg 1 cmd + 5 ref + 1 chk    
@@ -1024,16 +1018,12 @@ Public Class VELNOVIOVisual
     ''' Es. h10 =4 bytes valore+ 2 azioni
     Public Function WriteServodriver4bytes(ByVal Indirizzo As UInt32, ByVal Valore As UInt32) As Boolean
         Dim Counter As UInt32
-        Dim Addr As UInt32
-        Dim Bitind() As Byte
         Dim Bitval() As Byte
-        Bitind = BitConverter.GetBytes(Indirizzo)
         Bitval = BitConverter.GetBytes(Valore)
         Dim Result As Boolean
         Result = True
-        Addr = Indirizzo + Counter
         Dim BitAddr() As Byte
-        BitAddr = BitConverter.GetBytes(Addr)
+        BitAddr = BitConverter.GetBytes(Indirizzo)
         ' The address bytes are taken as in ReadServodriver4bytes: only the two low bytes of
         ' Indirizzo, high byte first.
         buffTX(0) = &HE ' lng msg 1 cmd + 10 par + 1 chk  
