@@ -133,9 +133,9 @@ Public Class FFormatUSB
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-        Dim eee As Integer = CInt(Val(TextBox1.Text))
+        Dim NumeroSerial As Integer = CInt(Val(TextBox1.Text))
         ' ID 3 and serial 42 give "MR300042".
-        SeriaNumeber = "MR" & CStr(IDStrumento) & Format(eee, "00000")
+        SeriaNumeber = "MR" & CStr(IDStrumento) & Format(NumeroSerial, "00000")
         NomeStrumento = TextBox2.Text
         ' Names are padded to 20 characters to line up the date column; longer names push it
         ' right.

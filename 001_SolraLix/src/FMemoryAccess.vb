@@ -48,7 +48,7 @@ Public Class FMemoryAccess
       AutoConvert = False
 
       If continua Then
-        txtAddressHex.Text = UCase(Convert.ToString(value, 16)).ToUpper
+        txtAddressHex.Text = Convert.ToString(value, 16).ToUpper
       Else
         ' Text that does not parse blanks the other address box; the value boxes keep their old
         ' contents instead.
