@@ -207,7 +207,7 @@ namespace ClassLibrary2
             // SEQ_* entries are routine addresses in two-byte steps from FirstAdrressSub: with
             // 0x100, SEQ_CALL is 0x102 and SEQ_TestByteEQ is 0x108. As temporary constants they
             // resolve through TryGetConst. A float holds such integers exactly only up to 2^24.
-            v.Value = (float)settings.FirstAdrressSub;
+            v.Value = settings.FirstAdrressSub;
             v.Define = enumDefineType.dtTEMPCONST;
             v.Type = Lanvotro.ValueType.Int;
 
@@ -215,7 +215,7 @@ namespace ClassLibrary2
 
             v = new DatiValue();
             v.UserName = "SEQ_CALL";
-            v.Value = (float)settings.FirstAdrressSub + 2;
+            v.Value = settings.FirstAdrressSub + 2;
             v.Define = enumDefineType.dtTEMPCONST;
             v.Type = Lanvotro.ValueType.Int;
 
@@ -223,7 +223,7 @@ namespace ClassLibrary2
 
             v = new DatiValue();
             v.UserName = "SEQ_RETURN";
-            v.Value = (float)settings.FirstAdrressSub + 4;
+            v.Value = settings.FirstAdrressSub + 4;
             v.Define = enumDefineType.dtTEMPCONST;
             v.Type = Lanvotro.ValueType.Int;
 
@@ -231,7 +231,7 @@ namespace ClassLibrary2
 
             v = new DatiValue();
             v.UserName = "SEQ_TestValueEQ";
-            v.Value = (float)settings.FirstAdrressSub + 6;
+            v.Value = settings.FirstAdrressSub + 6;
             v.Define = enumDefineType.dtTEMPCONST;
             v.Type = Lanvotro.ValueType.Int;
 
@@ -239,7 +239,7 @@ namespace ClassLibrary2
 
             v = new DatiValue();
             v.UserName = "SEQ_TestByteEQ";
-            v.Value = (float)settings.FirstAdrressSub + 8;
+            v.Value = settings.FirstAdrressSub + 8;
             v.Define = enumDefineType.dtTEMPCONST;
             v.Type = Lanvotro.ValueType.Int;
 
@@ -313,7 +313,7 @@ namespace ClassLibrary2
 
             if (Errore == enumErrori.eNone)
             {
-                CompileLine2(Instr);
+                CompileInstruction(Instr);
             }
         }
         /// <summary>
@@ -396,16 +396,15 @@ namespace ClassLibrary2
         }
         /// <summary>
         /// Splits one quoted text into the two configured languages and always appends exactly two
-        /// TextList entries, Lingua1 first, then Lingua2. testoIT and testoEN hold the Lingua1 and
-        /// Lingua2 texts, whatever those languages are. Markers have the form {IT:}, five
+        /// TextList entries, Lingua1 first, then Lingua2. Markers have the form {IT:}, five
         /// characters, hence the + 5.
         /// </summary>
         private void AggiungiTesti(string Testo)
         {
             DatiText Dati;
             int x1, x2;
-            string testoIT = "";
-            string testoEN = "";
+            string testoLingua1 = "";
+            string testoLingua2 = "";
 
             // Text before the first marker is the default for both languages. x1 == 0 means the
             // text starts with a marker, so there is no default and both stay empty until a marker
@@ -414,13 +413,13 @@ namespace ClassLibrary2
             x1 = indexLingua(0, Testo);
             if (x1 < 0)
             {
-                testoIT = Testo;
-                testoEN = Testo;
+                testoLingua1 = Testo;
+                testoLingua2 = Testo;
             }
             else if (x1 > 0)
             {
-                testoIT = Testo.Substring(0, x1);
-                testoEN = Testo.Substring(0, x1);
+                testoLingua1 = Testo.Substring(0, x1);
+                testoLingua2 = Testo.Substring(0, x1);
             }
 
             x1 = indexLingua(0, Testo, settings.Lingua1);
@@ -431,11 +430,11 @@ namespace ClassLibrary2
                 x2 = indexLingua(x1 + 5, Testo);
                 if (x2 < 0)
                 {
-                    testoIT = Testo.Substring(x1 + 5);
+                    testoLingua1 = Testo.Substring(x1 + 5);
                 }
                 else
                 {
-                    testoIT = Testo.Substring(x1 + 5, x2 - (x1 + 5));
+                    testoLingua1 = Testo.Substring(x1 + 5, x2 - (x1 + 5));
                 }
             }
 
@@ -445,32 +444,32 @@ namespace ClassLibrary2
                 x2 = indexLingua(x1 + 5, Testo);
                 if (x2 < 0)
                 {
-                    testoEN = Testo.Substring(x1 + 5);
+                    testoLingua2 = Testo.Substring(x1 + 5);
                 }
                 else
                 {
-                    testoEN = Testo.Substring(x1 + 5, x2 - (x1 + 5));
+                    testoLingua2 = Testo.Substring(x1 + 5, x2 - (x1 + 5));
                 }
             }
 
             // A language left empty takes the other language's text.
-            if (testoIT == "")
+            if (testoLingua1 == "")
             {
-                testoIT = testoEN;
+                testoLingua1 = testoLingua2;
             }
-            if (testoEN == "")
+            if (testoLingua2 == "")
             {
-                testoEN = testoIT;
+                testoLingua2 = testoLingua1;
             }
 
             // Names count from 1 (Text1, Text2) while indices count from 0. NEWTEXT and
             // NEWSEQUENCE later rename the pair to <name>_L1 and <name>_L2.
             Dati.Name = "Text" + (TextList.Count() + 1).ToString();
-            Dati.Text = "\"" + testoIT + "\"";
+            Dati.Text = "\"" + testoLingua1 + "\"";
 
             TextList.Add(Dati);
             Dati.Name = "Text" + (TextList.Count() + 1).ToString();
-            Dati.Text = "\"" + testoEN + "\"";
+            Dati.Text = "\"" + testoLingua2 + "\"";
 
             TextList.Add(Dati);
         }
@@ -482,7 +481,7 @@ namespace ClassLibrary2
         /// dropped, so f(a,,b) yields a and b. Commas inside quoted texts cannot split arguments,
         /// because texts are already numbers here.
         /// </summary>
-        private void CompileLine2(string ProgramLine)
+        private void CompileInstruction(string ProgramLine)
         {
             string[] srcPar = new string[0];
             string Linea = ProgramLine;
@@ -606,7 +605,7 @@ namespace ClassLibrary2
                                             // table has slots 0 to 7.
                                             if (TryGetConst(srcPar[0], out int N, 32))
                                             {
-                                                indice = Convert.ToInt32(N);
+                                                indice = N;
                                                 tabJump.LineaJumpEventoInput[indice] = numLinea;
                                             }
                                             else
@@ -670,7 +669,7 @@ namespace ClassLibrary2
                                 {
                                     if (TryGetConst(srcPar[0], out int N, 32))
                                     {
-                                        indice = Convert.ToInt32(N);
+                                        indice = N;
                                         tabJump.LineaJumpEventoInput[indice] = numLinea;
                                     }
                                     else
@@ -1837,7 +1836,7 @@ namespace ClassLibrary2
             {
                 if (istr[i] == '\t')
                 {
-                    int tabsNow = (int)(lengh / tabSize);
+                    int tabsNow = lengh / tabSize;
                     lengh = tabsNow * tabSize + tabSize;
                 }
                 else
@@ -1873,7 +1872,7 @@ namespace ClassLibrary2
             string str = "";
             if (Stringa.Length > 0)
             {
-                int N = (int)(lengh / tabSize);
+                int N = lengh / tabSize;
 
                 if (numTabs < 0)
                 {
@@ -1919,7 +1918,6 @@ namespace ClassLibrary2
         }
         private void PushValue8(string nameVal, int posParam)
         {
-            string Reg = "V" + posParam.ToString();
             int indice = TrovaIndice(nameVal);
             PushValue8(indice, posParam);
         }
