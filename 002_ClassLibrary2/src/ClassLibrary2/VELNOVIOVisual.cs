@@ -78,7 +78,7 @@ namespace ClassLibrary2
 
             // send protocol command
             buffTX[0] = 2;
-            buffTX[buffTX[0] - 1] = cmd01;
+            buffTX[1] = cmd01;
             Invia();
 
             // protocol reading

@@ -729,8 +729,8 @@ namespace CommLibrary
                 SocketTX.ReadTimeout = 1;
                 try
                 {
-                    IPEndPoint siter = new IPEndPoint(IPAddress.Any, 65535);
-                    SocketTX.ReadBytes(ref ByteArray, 1, ref siter);
+                    IPEndPoint mittente = new IPEndPoint(IPAddress.Any, 65535);
+                    SocketTX.ReadBytes(ref ByteArray, 1, ref mittente);
                 }
                 catch (Exception)
                 {

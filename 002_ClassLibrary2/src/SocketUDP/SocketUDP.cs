@@ -148,14 +148,13 @@ namespace SocketUDP
         public void DiscardInBuffer()
         {
             Stopwatch timer = Stopwatch.StartNew();
-            byte[] buffer;
             // Returns only after ReadTimeout ms pass with no datagram, so it always blocks at
             // least that long; each datagram restarts the wait.
             while (true)
             {
                 if (_socket.Available > 0)
                 {
-                    buffer = _socket.Receive(ref EP);
+                    _socket.Receive(ref EP);
                     timer.Restart();
                 }
                 if (timer.ElapsedMilliseconds > _ReadTimeout)
