@@ -14,7 +14,7 @@ Public Class DialogTests
         Return {Box(form, "txtValDec").Text, Box(form, "txtValHex").Text, Box(form, "txtValBin").Text}
     End Function
 
-    <Fact> Public Sub V12_MemoryAccessReadsAndWritesOneCell()
+    <Fact> Public Sub MemoryAccessReadsAndWritesOneCell()
         Using device As New Instrument(0, 60, 8)
             Dim v As New VELNOVIOVisual
             Assert.True(v.ApriComunicazione("IP:127.0.0.1:" & device.Port))
@@ -68,7 +68,7 @@ Public Class DialogTests
         End Using
     End Function
 
-    <Fact> Public Sub V13_FormatUSBProposesTheNextSerialAndSavesIt()
+    <Fact> Public Sub FormatUSBProposesTheNextSerialAndSavesIt()
         Dim folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(folder)
         Dim local = Path.Combine(folder, "local.rtf"), server = Path.Combine(folder, "server.rtf")
@@ -120,7 +120,7 @@ Public Class DialogTests
         Directory.Delete(folder, True)
     End Sub
 
-    <Fact> Public Sub V14_SettingsReturnsTheChosenJogMode()
+    <Fact> Public Sub SettingsReturnsTheChosenJogMode()
         Using form As New FSettings
             form.Show()
             Dim list = DirectCast(Box(form, "lstPulsantiJog"), ComboBox)

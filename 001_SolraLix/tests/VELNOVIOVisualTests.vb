@@ -6,7 +6,7 @@ Public Class VELNOVIOVisualTests
         Return v
     End Function
 
-    <Fact> Public Sub V1_OpensReadsTheProtocolAndClosesOverIPAndUSB()
+    <Fact> Public Sub OpensReadsTheProtocolAndClosesOverIPAndUSB()
         For Each setting In {New Byte() {60, 8}, New Byte() {20, 5}}
             Using device As New Instrument(0, setting(0), setting(1))
                 Dim v = Apri(device)
@@ -27,7 +27,7 @@ Public Class VELNOVIOVisualTests
         End Using
     End Sub
 
-    <Fact> Public Sub V2_V3_V4_V5_NVRamValuesRoundTrip()
+    <Fact> Public Sub NVRamValuesRoundTrip()
         Using device As New Instrument(0, 60, 8)
             Dim v = Apri(device)
             Assert.True(v.WriteNVRam1Byte(11, 20))
@@ -57,7 +57,7 @@ Public Class VELNOVIOVisualTests
         End Using
     End Sub
 
-    <Fact> Public Sub V6_FlashWritesOnlyChangedSegmentsAndVerifies()
+    <Fact> Public Sub FlashWritesOnlyChangedSegmentsAndVerifies()
         Using device As New Instrument(0, 60, 8)
             Dim v = Apri(device)
             Assert.True(v.OpenFlash(&H1000, &H800))
@@ -87,7 +87,7 @@ Public Class VELNOVIOVisualTests
         End Using
     End Sub
 
-    <Fact> Public Sub V7_PicMemoryCellsRoundTrip()
+    <Fact> Public Sub PicMemoryCellsRoundTrip()
         Using device As New Instrument(0, 60, 8)
             Dim v = Apri(device)
             Assert.True(v.WriteMemory(&H20, 2, New Byte() {&HAB, &HCD}))
@@ -100,7 +100,7 @@ Public Class VELNOVIOVisualTests
         End Using
     End Sub
 
-    <Fact> Public Sub V8_ServodriverRegistersRoundTrip()
+    <Fact> Public Sub ServodriverRegistersRoundTrip()
         Using device As New Instrument(0, 60, 8)
             Dim v = Apri(device)
             Assert.True(v.WriteServodriver4bytes(&H5A010107UI, 300))
@@ -117,7 +117,7 @@ Public Class VELNOVIOVisualTests
         End Using
     End Sub
 
-    <Fact> Public Sub V9_V10_ResetAndActivation()
+    <Fact> Public Sub ResetAndActivation()
         Using device As New Instrument(0, 60, 8)
             Dim v = Apri(device)
             Assert.True(v.AttivaComunicazionePC())

@@ -23,7 +23,7 @@ public class CommTests
     }
 
     [Fact]
-    public void C2_ReadsProtocolOverIPAndUSB()
+    public void ReadsProtocolOverIPAndUSB()
     {
         using (Instrument first = new Instrument(0, 60, 8))
         using (Instrument second = new Instrument(0, 21, 3))
@@ -36,7 +36,7 @@ public class CommTests
             client.ClosePort();
 
             client = new ClassLibrary2.VELNOVIOVisual();
-            client.OpenPort("USB:" + UsbDevice(second, "C2_"));
+            client.OpenPort("USB:" + UsbDevice(second, "Client_"));
             client.ReadProtocol();
             Assert.Equal(21, client.Extension);
             Assert.Equal(3, client.Protocol);
@@ -72,7 +72,7 @@ public class CommTests
     }
 
     [Fact]
-    public void C3_GenericCommExchangesBytesOverUDPAndUSB()
+    public void GenericCommExchangesBytesOverUDPAndUSB()
     {
         using (Instrument device = new Instrument(0, 60, 8))
         {
@@ -85,7 +85,7 @@ public class CommTests
             comm.Close();
             Assert.False(comm.IsOpen);
 
-            comm.OpenUSB(UsbDevice(device, "C3_"), 115200u, 8, StopBits.One, Parity.None);
+            comm.OpenUSB(UsbDevice(device, "Comm_"), 115200u, 8, StopBits.One, Parity.None);
             Assert.True(comm.IsOpen);
             Exchange(comm, device);
             comm.Close();
@@ -95,11 +95,11 @@ public class CommTests
     }
 
     [Fact]
-    public void C4_C5_UsbPortListsDevicesAndReprogramsTheEEPROM()
+    public void UsbPortListsDevicesAndReprogramsTheEEPROM()
     {
         using (Instrument device = new Instrument(0, 60, 8))
         {
-            string one = UsbDevice(device, "C4a_"), two = UsbDevice(device, "C4b_");
+            string one = UsbDevice(device, "ListA_"), two = UsbDevice(device, "ListB_");
             Assert.True(GenericComm.UsbPort.Scan());
             Assert.Contains(one, GenericComm.UsbPort.Devices);
             Assert.Contains(two, GenericComm.UsbPort.Devices);

@@ -73,7 +73,7 @@ Module Sequence
     }
 
     [Fact]
-    public void C1_ListingHoldsWhatEachStatementProduces()
+    public void ListingHoldsWhatEachStatementProduces()
     {
         Compiler compiler = new Compiler();
         Compile(compiler, Declarations + Start + Handlers + "End Module\n", out string[] listing);
@@ -124,7 +124,7 @@ Module Sequence
     }
 
     [Fact]
-    public void C1_LiteralsTakeTheValuesOfTheirEquates()
+    public void LiteralsTakeTheValuesOfTheirEquates()
     {
         Compiler compiler = new Compiler();
         Compile(compiler, Declarations + "    NEWCONST(Wait, Timer, 2.5)\n" + Start + "    event RELEASE\n        Instrument.SetOut(Wait)\n    return\nEnd Module\n", out _);
@@ -137,7 +137,7 @@ Module Sequence
     }
 
     [Fact]
-    public void C1_ValidSourcesCompileToNoError()
+    public void ValidSourcesCompileToNoError()
     {
         Compiler compiler = new Compiler();
         Assert.Equal(Compiler.enumErrori.eNone, Compile(compiler, Declarations + Start + Handlers + "End Module\n", out _));
@@ -146,7 +146,7 @@ Module Sequence
     }
 
     [Fact]
-    public void C1_ErrorsInTheSource()
+    public void ErrorsInTheSource()
     {
         Compiler compiler = new Compiler();
         string body = string.Concat(Enumerable.Repeat("        Motor.MoveTo(Home, Slow)\n", 14));

@@ -50,7 +50,7 @@ public class TibboPortTests
     }
 
     [Fact]
-    public void C6_ListFindsEachModuleAndItsIP()
+    public void ListFindsEachModuleAndItsIP()
     {
         using (TibboModule stub = Modules("0.1.2.3.4.5/1001/127.0.0.11/Lab/Press", "0.1.2.3.4.6/1002/127.0.0.12/Shop/Drill"))
         {
@@ -83,7 +83,7 @@ public class TibboPortTests
     }
 
     [Fact]
-    public void C7_C8_ReadIPAndSetUpAModule()
+    public void ReadIPAndSetUpAModule()
     {
         using (TibboModule stub = Modules("0.1.2.3.4.5/1001/127.0.0.11/Lab/Press", "0.1.2.3.4.6/1002/127.0.0.12/Shop/Drill"))
         {
